@@ -160,4 +160,80 @@ Friend Module SharedModule
         Return SslPolicyErrors = System.Net.Security.SslPolicyErrors.None
     End Function
 
+    Public Function CreateRequest(RequestURL As String, RequestMethod As String, ExtraRequestHeaders As Dictionary(Of String, String), Proxy As Net.IWebProxy) As Net.HttpWebRequest
+        'the requests of REST, Upload and Download, with all of the caller's headers
+        Dim Request As Net.HttpWebRequest
+        Dim Header As KeyValuePair(Of String, String)
+
+        Request = CType(Net.WebRequest.Create(RequestURL), Net.HttpWebRequest)
+        Request.Method = RequestMethod
+        Request.ServerCertificateValidationCallback = AddressOf CertificateValidationCallBack
+
+        If Not IsNothing(Proxy) Then
+            Request.Proxy = Proxy
+        End If
+
+        For Each Header In ExtraRequestHeaders
+            Request.Headers(Header.Key) = Header.Value
+        Next Header
+
+        Return Request
+    End Function
+
+    Public Function GetIsVirtualHostedBucket(BucketName As String) As Boolean
+        'a bucket can lead the host name (bucket.endpoint) only when it is a valid DNS label list
+        'an empty name (a request to the service itself) puts nothing in the path either
+        If BucketName = "" Then
+            Return True
+        End If
+
+        Return Text.RegularExpressions.Regex.IsMatch(BucketName, "^[a-z0-9]([a-z0-9.-]{0,61}[a-z0-9])?$") AndAlso Not BucketName.Contains("..")
+    End Function
+
+    Public Function GetErrorDescriptionFromErrorNumber(ErrorNumber As Integer, ExtraInformation As String) As String
+        Dim Description As String
+
+        Select Case ErrorNumber
+            Case 1001
+                Description = "The server answered with an error status."
+            Case 1002
+                Description = "The server could not be reached or gave no answer."
+            Case 1003
+                Description = "The request was aborted."
+            Case 1007
+                Description = "The file could not be opened."
+            Case 1008
+                Description = "The operation was aborted."
+            Case 1151
+                Description = "The string could not be encrypted."
+            Case 1161
+                Description = "The string could not be decrypted."
+            Case 1171
+                Description = "The response does not hold a ListBucketResult."
+            Case 1172
+                Description = "The listing was aborted."
+            Case Else
+                Description = "Unknown error number " & ErrorNumber & "."
+        End Select
+
+        If ExtraInformation <> "" Then
+            Description = Description & "   " & ExtraInformation
+        End If
+
+        Return Description
+    End Function
+
+    Public Function FormatXML(XML As String) As String
+        'text that isn't XML, such as an empty body, comes back as it is
+        Try
+            Return XDocument.Parse(XML).ToString()
+        Catch ex As Xml.XmlException
+            Return XML
+        End Try
+    End Function
+
+    Public Function DictionaryToString(Dictionary As Dictionary(Of String, String)) As String
+        Return String.Join(", ", Dictionary.Select(Function(Pair) Pair.Key & "=" & Pair.Value))
+    End Function
+
 End Module

@@ -113,8 +113,8 @@ Public Class UploadEstimate
 
         'set up timer to update estimates
         TimerUpdateStatus = New System.Timers.Timer
-        ' Elapsed passes a sender and arguments; VB's relaxed delegate conversion lets the
-        ' parameterless sub handle it. It runs on a thread-pool thread.
+        ' Elapsed passes a sender and arguments, which TimerUpdateStatus_Tick takes. It runs on a
+        ' thread-pool thread.
         AddHandler TimerUpdateStatus.Elapsed, AddressOf TimerUpdateStatus_Tick
         ' Every estimate, progress event and stall check happens on this tick, so each of them
         ' has 200 ms granularity.
@@ -247,7 +247,7 @@ Public Class UploadEstimate
 #Region "Private functions"
 
     'update the progress (called back in case of upload)
-    Private Sub TimerUpdateStatus_Tick()
+    Private Sub TimerUpdateStatus_Tick(sender As Object, e As System.Timers.ElapsedEventArgs)
 
         Dim kilobytesTransfered As Long
         Dim kilobytesRemaining As Long
