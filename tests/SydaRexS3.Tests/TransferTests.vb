@@ -111,4 +111,48 @@ Public Class TransferTests
         Assert.InRange(Clock.Elapsed.TotalSeconds, 0, 10)
         Assert.True(Updates > 0)
     End Sub
+
+    ' A source that gives 1 KiB every 100 ms, so the upload runs at about 10 KB/s.
+    Private Class SlowStream
+        Inherits MemoryStream
+
+        Public Sub New(Content As Byte())
+            MyBase.New(Content)
+        End Sub
+
+        Public Overrides Function Read(Buffer As Byte(), Offset As Integer, Count As Integer) As Integer
+            Threading.Thread.Sleep(100)
+            Return MyBase.Read(Buffer, Offset, Math.Min(Count, 1024))
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub EstimatesFollowASlowTransfer()
+        Dim Estimates As New Concurrent.ConcurrentBag(Of (Speed As Single, Remaining As Long))
+        Dim Uploader As New UploadEstimate With {.ProgressUpdateMilliseconds = 100}
+        AddHandler Uploader.ProgressUpdateEvent, Sub() Estimates.Add((Uploader.CurrentKBpsSpeed, Uploader.SecondsRemaining))
+        Assert.True(Upload(Uploader, "slow.txt", SourceStream:=New SlowStream(Content.Take(20480).ToArray())))
+        Assert.Contains(Estimates, Function(Estimate) Estimate.Speed > 3 AndAlso Estimate.Speed < 15 AndAlso Estimate.Remaining > 0)
+
+        ' A server that sends the body 1 KiB every 100 ms.
+        Dim Server As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        Server.Start()
+        Task.Run(Sub()
+                     Using Client = Server.AcceptTcpClient(), Stream = Client.GetStream()
+                         Stream.Read(New Byte(4095) {}, 0, 4096)
+                         Dim Header As Byte() = Text.Encoding.ASCII.GetBytes("HTTP/1.1 200 OK" & vbCrLf & "Content-Length: 20480" & vbCrLf & vbCrLf)
+                         Stream.Write(Header, 0, Header.Length)
+                         For i As Integer = 1 To 20
+                             Threading.Thread.Sleep(100)
+                             Stream.Write(Content, 0, 1024)
+                         Next
+                     End Using
+                 End Sub)
+        Estimates.Clear()
+        Dim Downloader As New DownloadEstimate With {.ProgressUpdateMilliseconds = 100}
+        AddHandler Downloader.ProgressUpdateEvent, Sub() Estimates.Add((Downloader.CurrentKBpsSpeed, Downloader.SecondsRemaining))
+        Assert.True(Downloader.DownloadFile("http://" & Server.LocalEndpoint.ToString() & "/slow.txt", "GET", New Dictionary(Of String, String), Path.Combine(Folder, "slow.txt"), False))
+        Assert.Contains(Estimates, Function(Estimate) Estimate.Speed > 3 AndAlso Estimate.Speed < 15 AndAlso Estimate.Remaining > 0)
+        Server.Stop()
+    End Sub
 End Class
