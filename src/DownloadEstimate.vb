@@ -64,8 +64,9 @@ Public Class DownloadEstimate
         TransferStartTime = Now
 
         ' New lists per call, so samples from an earlier download never enter the average.
-        ProgressTicksArrayList = New ArrayList
-        ProgressBytesArrayList = New ArrayList
+        ProgressTicksArrayList = ArrayList.Synchronized(New ArrayList)
+        ProgressBytesArrayList = ArrayList.Synchronized(New ArrayList)
+        LastProgressChanged = DateTime.Now
 
         InternalCurrentKBpsSpeed = 0
         InternalSecondsElapsed = 0

@@ -224,8 +224,16 @@ Public Class EncryptDecrypt
     BytesWritten = 0
     BytesTotal = SourceFile.Length
     TripleDESProvider = SymmetricAlgorithm.Create("TripleDES")
-    TripleDESProvider.Key = Convert.FromBase64String(SecretKey)
-    TripleDESProvider.IV = Convert.FromBase64String(InitializationVector)
+    Try
+      TripleDESProvider.Key = Convert.FromBase64String(SecretKey)
+      TripleDESProvider.IV = Convert.FromBase64String(InitializationVector)
+    Catch ex As Exception
+      InternalLogData &= Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Error reading the key   Message=" & ex.Message & vbCrLf
+      InternalErrorNumber = 1009
+      InternalErrorDescription = SharedModule.GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Message=" & ex.Message)
+      Response = False
+      GoTo CloseFiles
+    End Try
     TripleDESEncryptor = TripleDESProvider.CreateEncryptor()
 
     'Initialize the bytes total
@@ -267,8 +275,16 @@ Public Class EncryptDecrypt
       End If
 
       'Encrypt the data
-      BytesToWrite = SourceFile.Read(Buffer, 0, Buffer.Length - 1)
-      EncryptStreamWriter.Write(Buffer, 0, BytesToWrite)
+      Try
+        BytesToWrite = SourceFile.Read(Buffer, 0, Buffer.Length - 1)
+        EncryptStreamWriter.Write(Buffer, 0, BytesToWrite)
+      Catch ex As Exception
+        InternalLogData &= Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Error processing the file   Message=" & ex.Message & vbCrLf
+        InternalErrorNumber = 1009
+        InternalErrorDescription = SharedModule.GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Message=" & ex.Message)
+        Response = False
+        GoTo CloseFiles
+      End Try
       BytesWritten = BytesWritten + BytesToWrite
       InternalBytesProcessed = BytesWritten
 
@@ -294,7 +310,14 @@ CloseFiles:
     'Close the files
     Try
       EncryptStreamWriter.Close()
-    Catch
+    Catch ex As Exception
+      'the last block is written, and its padding checked, on close
+      If Response Then
+        InternalLogData &= Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Error processing the file   Message=" & ex.Message & vbCrLf
+        InternalErrorNumber = 1009
+        InternalErrorDescription = SharedModule.GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Message=" & ex.Message)
+        Response = False
+      End If
     End Try
     Try
       SourceFile.Close()
@@ -345,7 +368,7 @@ CloseFiles:
     InternalLogData = ""
 
     'Log the request
-    InternalLogData &= Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   " & MethodBase.GetCurrentMethod.Name & " starting   ClearString=" & ClearString & "   SecretKey=*****" & "   InitializationVector=" & InitializationVector & vbCrLf
+    InternalLogData &= Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   " & MethodBase.GetCurrentMethod.Name & " starting   ClearString=*****" & "   SecretKey=*****" & "   InitializationVector=" & InitializationVector & vbCrLf
     InternalLogData &= Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Version=" & Version & vbCrLf
 
     'Prepare the return string
@@ -471,7 +494,7 @@ CloseFiles:
     RaiseEvent StateChangedEvent()
 
     'Update the state
-    InternalLogData &= Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   " & MethodBase.GetCurrentMethod.Name & " complete   Response=" & DTSResponse & vbCrLf
+    InternalLogData &= Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   " & MethodBase.GetCurrentMethod.Name & " complete   Response=*****" & vbCrLf
 
     'Return the response
     Return DTSResponse

@@ -23,6 +23,8 @@ Friend Module FileIcon
                                    ByVal cbFileInfo As Int32,
                                    ByVal uFlags As Int32) As IntPtr
 
+    Private Declare Function DestroyIcon Lib "user32.dll" (ByVal hIcon As IntPtr) As Boolean
+
     Private Const SHGFI_ICON As Integer = &H100
     Private Const SHGFI_SMALLICON As Integer = &H1
     Private Const SHGFI_LARGEICON As Integer = &H0
@@ -63,6 +65,8 @@ Friend Module FileIcon
             ' If no icon is found, hIcon stays zero and Icon.FromHandle throws, so the catch
             ' leaves bm as Nothing and Nothing is returned.
             bm = Icon.FromHandle(SHFI.hIcon).ToBitmap()
+            ' ToBitmap makes a copy, so the shell's icon can be destroyed.
+            DestroyIcon(SHFI.hIcon)
         Catch ex As Exception
 
         End Try

@@ -383,142 +383,150 @@ Public Class ListBucket
 
             If (ReturnValue = True) Then
                 InternalLogData += Format(Now(), "yyyy-MM-dd HH:mm:ss:ff") & "   Processing ResponseString" & vbNewLine
-                XMLDoc = New XmlDocument
-                XMLDoc.LoadXml(MyREST.ResponseString)
+                Try
+                    XMLDoc = New XmlDocument
+                    XMLDoc.LoadXml(MyREST.ResponseString)
 
-                XMLNamespaceManager = New XmlNamespaceManager(XMLDoc.NameTable)
-                ' The response elements are in this default namespace. XPath without a registered
-                ' prefix would match nothing.
-                XMLNamespaceManager.AddNamespace("amz", "http://s3.amazonaws.com/doc/2006-03-01/")
+                    XMLNamespaceManager = New XmlNamespaceManager(XMLDoc.NameTable)
+                    ' The response elements are in this default namespace. XPath without a registered
+                    ' prefix would match nothing.
+                    XMLNamespaceManager.AddNamespace("amz", "http://s3.amazonaws.com/doc/2006-03-01/")
 
-                NodeContents = XMLDoc.SelectSingleNode("/amz:ListBucketResult", XMLNamespaceManager)
-                If IsNothing(NodeContents) Then
-                    InternalLogData += Format(Now(), "yyyy-MM-dd HH:mm:ss:ff") & "   The ListBucketResult node does not exist in the response XML" & vbNewLine
-                    ReturnValue = False
-                    InternalErrorNumber = 1171
-                    InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "")
-                    Exit Do
-                End If
-
-                NodeContents = XMLDoc.SelectSingleNode("/amz:ListBucketResult/amz:NextMarker", XMLNamespaceManager)
-                If Not IsNothing(NodeContents) Then
-                    NextMarker = NodeContents.InnerText
-                End If
-
-                NodeContents = XMLDoc.SelectSingleNode("/amz:ListBucketResult/amz:IsTruncated", XMLNamespaceManager)
-                ' The loop keeps requesting pages while this is True.
-                IsTruncated = CBool(NodeContents.InnerText)
-
-
-                ' Objects are added before common prefixes, so on each page the files come ahead
-                ' of the folders.
-                NodeList = XMLDoc.SelectNodes("/amz:ListBucketResult/amz:Contents", XMLNamespaceManager)
-                For Each NodeContents In NodeList
-
-                    NodeKey = NodeContents.SelectSingleNode("./amz:Key", XMLNamespaceManager)
-                    BucketItemName = NodeKey.InnerText
-
-                    NodeLastModified = NodeContents.SelectSingleNode("./amz:LastModified", XMLNamespaceManager)
-                    ItemModified = CDate(NodeLastModified.InnerText)
-
-                    NodeETag = NodeContents.SelectSingleNode("./amz:ETag", XMLNamespaceManager)
-                    ETag = NodeETag.InnerText
-
-                    NodeSize = NodeContents.SelectSingleNode("./amz:Size", XMLNamespaceManager)
-                    Size = CLng(NodeSize.InnerText)
-
-                    NodeOwnerID = NodeContents.SelectSingleNode("./amz:Owner/amz:ID", XMLNamespaceManager)
-                    If IsNothing(NodeOwnerID) Then
-                        DisplayOwnerID = ""
-                    Else
-                        DisplayOwnerID = NodeOwnerID.InnerText
+                    NodeContents = XMLDoc.SelectSingleNode("/amz:ListBucketResult", XMLNamespaceManager)
+                    If IsNothing(NodeContents) Then
+                        InternalLogData += Format(Now(), "yyyy-MM-dd HH:mm:ss:ff") & "   The ListBucketResult node does not exist in the response XML" & vbNewLine
+                        ReturnValue = False
+                        InternalErrorNumber = 1171
+                        InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "")
+                        Exit Do
                     End If
 
-                    NodeOwnerName = NodeContents.SelectSingleNode("./amz:Owner/amz:DisplayName", XMLNamespaceManager)
-                    If IsNothing(NodeOwnerName) Then
-                        DisplayOwnerName = ""
-                    Else
-                        DisplayOwnerName = NodeOwnerName.InnerText
+                    NodeContents = XMLDoc.SelectSingleNode("/amz:ListBucketResult/amz:NextMarker", XMLNamespaceManager)
+                    If Not IsNothing(NodeContents) Then
+                        NextMarker = NodeContents.InnerText
                     End If
 
-                    NodeStorageClass = NodeContents.SelectSingleNode("./amz:StorageClass", XMLNamespaceManager)
-                    StorageClass = NodeStorageClass.InnerText
+                    NodeContents = XMLDoc.SelectSingleNode("/amz:ListBucketResult/amz:IsTruncated", XMLNamespaceManager)
+                    ' The loop keeps requesting pages while this is True.
+                    IsTruncated = CBool(NodeContents.InnerText)
 
-                    ' A key equal to the prefix itself is not added as an item, so the listed
-                    ' folder does not appear inside its own listing. The marker below still
-                    ' advances past it.
-                    If (BucketItemName = Prefix) Then
-                        'do nothing
-                    Else
+
+                    ' Objects are added before common prefixes, so on each page the files come ahead
+                    ' of the folders.
+                    NodeList = XMLDoc.SelectNodes("/amz:ListBucketResult/amz:Contents", XMLNamespaceManager)
+                    For Each NodeContents In NodeList
+
+                        NodeKey = NodeContents.SelectSingleNode("./amz:Key", XMLNamespaceManager)
+                        BucketItemName = NodeKey.InnerText
+
+                        NodeLastModified = NodeContents.SelectSingleNode("./amz:LastModified", XMLNamespaceManager)
+                        ItemModified = CDate(NodeLastModified.InnerText)
+
+                        NodeETag = NodeContents.SelectSingleNode("./amz:ETag", XMLNamespaceManager)
+                        ETag = NodeETag.InnerText
+
+                        NodeSize = NodeContents.SelectSingleNode("./amz:Size", XMLNamespaceManager)
+                        Size = CLng(NodeSize.InnerText)
+
+                        NodeOwnerID = NodeContents.SelectSingleNode("./amz:Owner/amz:ID", XMLNamespaceManager)
+                        If IsNothing(NodeOwnerID) Then
+                            DisplayOwnerID = ""
+                        Else
+                            DisplayOwnerID = NodeOwnerID.InnerText
+                        End If
+
+                        NodeOwnerName = NodeContents.SelectSingleNode("./amz:Owner/amz:DisplayName", XMLNamespaceManager)
+                        If IsNothing(NodeOwnerName) Then
+                            DisplayOwnerName = ""
+                        Else
+                            DisplayOwnerName = NodeOwnerName.InnerText
+                        End If
+
+                        NodeStorageClass = NodeContents.SelectSingleNode("./amz:StorageClass", XMLNamespaceManager)
+                        StorageClass = NodeStorageClass.InnerText
+
+                        ' A key equal to the prefix itself is not added as an item, so the listed
+                        ' folder does not appear inside its own listing. The marker below still
+                        ' advances past it.
+                        If (BucketItemName = Prefix) Then
+                            'do nothing
+                        Else
+                            BucketItemDisplayName = BucketItemName
+
+                            If Not (Prefix = "") Then
+                                ' This assumes each key begins with the prefix. For example, key
+                                ' "photos/a.jpg" with prefix "photos/" (7 characters) gives the
+                                ' display name "a.jpg".
+                                BucketItemDisplayName = Right(BucketItemDisplayName, Len(BucketItemDisplayName) - Len(Prefix))
+                            End If
+
+                            MyBucketItemObject = New BucketItemObject
+
+                            MyBucketItemObject.IsFolder = False
+                            MyBucketItemObject.BucketName = BucketName
+                            MyBucketItemObject.KeyName = BucketItemName
+                            MyBucketItemObject.DisplayName = BucketItemDisplayName
+                            MyBucketItemObject.Size = Size
+                            MyBucketItemObject.LastModified = ItemModified
+                            MyBucketItemObject.ETag = ETag
+                            MyBucketItemObject.OwnerID = DisplayOwnerID
+                            MyBucketItemObject.OwnerName = DisplayOwnerName
+                            MyBucketItemObject.StorageClass = StorageClass
+
+                            InternalBucketItemsArrayList.Add(MyBucketItemObject)
+                        End If
+
+                        ' With no delimiter, the marker for the next page is the last key seen on this
+                        ' page, including a skipped key. With a delimiter, it keeps the NextMarker
+                        ' read from the response.
+                        If (Delimiter = "") Then
+                            NextMarker = BucketItemName
+                        End If
+
+                    Next  'Get each S3Object in the bucket
+
+                    NodeCommonPrefixesList = XMLDoc.SelectNodes("/amz:ListBucketResult/amz:CommonPrefixes", XMLNamespaceManager)
+                    For Each NodeCommonPrefixes In NodeCommonPrefixesList
+
+                        NodeKey = NodeCommonPrefixes.SelectSingleNode("./amz:Prefix", XMLNamespaceManager)
+                        BucketItemName = NodeKey.InnerText
+
                         BucketItemDisplayName = BucketItemName
 
                         If Not (Prefix = "") Then
-                            ' This assumes each key begins with the prefix. For example, key
-                            ' "photos/a.jpg" with prefix "photos/" (7 characters) gives the
-                            ' display name "a.jpg".
                             BucketItemDisplayName = Right(BucketItemDisplayName, Len(BucketItemDisplayName) - Len(Prefix))
                         End If
 
+                        ' A common prefix ends with the delimiter, and that ending is trimmed. For
+                        ' example, "photos/trips/" with prefix "photos/" becomes "trips/" and then
+                        ' "trips".
+                        BucketItemDisplayName = Left(BucketItemDisplayName, Len(BucketItemDisplayName) - Len(Delimiter))
+
                         MyBucketItemObject = New BucketItemObject
 
-                        MyBucketItemObject.IsFolder = False
+                        MyBucketItemObject.IsFolder = True
                         MyBucketItemObject.BucketName = BucketName
                         MyBucketItemObject.KeyName = BucketItemName
                         MyBucketItemObject.DisplayName = BucketItemDisplayName
-                        MyBucketItemObject.Size = Size
-                        MyBucketItemObject.LastModified = ItemModified
-                        MyBucketItemObject.ETag = ETag
-                        MyBucketItemObject.OwnerID = DisplayOwnerID
-                        MyBucketItemObject.OwnerName = DisplayOwnerName
-                        MyBucketItemObject.StorageClass = StorageClass
+                        ' Folders have no size, date, tag, owner or storage class. A size of -1 and
+                        ' DateTime.MinValue mark them as folders.
+                        MyBucketItemObject.Size = -1
+                        MyBucketItemObject.LastModified = DateTime.MinValue
+                        MyBucketItemObject.ETag = ""
+                        MyBucketItemObject.OwnerID = ""
+                        MyBucketItemObject.OwnerName = ""
+                        MyBucketItemObject.StorageClass = ""
 
                         InternalBucketItemsArrayList.Add(MyBucketItemObject)
-                    End If
 
-                    ' With no delimiter, the marker for the next page is the last key seen on this
-                    ' page, including a skipped key. With a delimiter, it keeps the NextMarker
-                    ' read from the response.
-                    If (Delimiter = "") Then
-                        NextMarker = BucketItemName
-                    End If
-
-                Next  'Get each S3Object in the bucket
-
-                NodeCommonPrefixesList = XMLDoc.SelectNodes("/amz:ListBucketResult/amz:CommonPrefixes", XMLNamespaceManager)
-                For Each NodeCommonPrefixes In NodeCommonPrefixesList
-
-                    NodeKey = NodeCommonPrefixes.SelectSingleNode("./amz:Prefix", XMLNamespaceManager)
-                    BucketItemName = NodeKey.InnerText
-
-                    BucketItemDisplayName = BucketItemName
-
-                    If Not (Prefix = "") Then
-                        BucketItemDisplayName = Right(BucketItemDisplayName, Len(BucketItemDisplayName) - Len(Prefix))
-                    End If
-
-                    ' A common prefix ends with the delimiter, and that ending is trimmed. For
-                    ' example, "photos/trips/" with prefix "photos/" becomes "trips/" and then
-                    ' "trips".
-                    BucketItemDisplayName = Left(BucketItemDisplayName, Len(BucketItemDisplayName) - Len(Delimiter))
-
-                    MyBucketItemObject = New BucketItemObject
-
-                    MyBucketItemObject.IsFolder = True
-                    MyBucketItemObject.BucketName = BucketName
-                    MyBucketItemObject.KeyName = BucketItemName
-                    MyBucketItemObject.DisplayName = BucketItemDisplayName
-                    ' Folders have no size, date, tag, owner or storage class. A size of -1 and
-                    ' DateTime.MinValue mark them as folders.
-                    MyBucketItemObject.Size = -1
-                    MyBucketItemObject.LastModified = DateTime.MinValue
-                    MyBucketItemObject.ETag = ""
-                    MyBucketItemObject.OwnerID = ""
-                    MyBucketItemObject.OwnerName = ""
-                    MyBucketItemObject.StorageClass = ""
-
-                    InternalBucketItemsArrayList.Add(MyBucketItemObject)
-
-                Next
+                    Next
+                Catch ex As Exception
+                    InternalLogData += Format(Now(), "yyyy-MM-dd HH:mm:ss:ff") & "   Error processing ResponseString" & "   Message=" & ex.Message & vbNewLine
+                    ReturnValue = False
+                    InternalErrorNumber = 1171
+                    InternalErrorDescription = GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Message=" & ex.Message)
+                    Exit Do
+                End Try
 
                 ' Raised once per page. The count is cumulative across all pages so far.
                 InternalLogData += Format(Now(), "yyyy-MM-dd HH:mm:ss:ff") & "   Raising ProgressChangedEvent" & "   BucketItemsArrayList.Count=" & InternalBucketItemsArrayList.Count & vbNewLine

@@ -119,7 +119,8 @@ Friend Module SharedModule
             'make sure that parameters appear in lexicographic order
             'SubResource is something like "?uploads" or "?versionId=3e7c3f88-7b05-4b31-96a5-0dd57afb6af8"
             'for signature purposes, must append - unencoded - "?uploads" or "?versionId=3e7c3f88-7b05-4b31-96a5-0dd57afb6af8"
-            ResourceList = Split(ResourceString, "&")
+            ResourceList = Split(Mid(ResourceString, 2), "&")
+            Array.Sort(ResourceList, System.StringComparer.Ordinal)
 
             values = ""
 
@@ -134,8 +135,8 @@ Friend Module SharedModule
             Next i
 
             If values <> "" Then
-                ' Drop the trailing "&", so "?uploads&" becomes "?uploads".
-                values = Left(values, values.Length - 1)
+                ' Drop the trailing "&" and put back the "?", so "uploads&" becomes "?uploads".
+                values = "?" & Left(values, values.Length - 1)
             End If
 
             CanonicalizedString = CanonicalizedString & values
@@ -204,6 +205,8 @@ Friend Module SharedModule
                 Description = "The file could not be opened."
             Case 1008
                 Description = "The operation was aborted."
+            Case 1009
+                Description = "The file could not be encrypted or decrypted."
             Case 1151
                 Description = "The string could not be encrypted."
             Case 1161

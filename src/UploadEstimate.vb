@@ -105,8 +105,9 @@ Public Class UploadEstimate
         TransferStartTime = CDate(Now)
         ' Reset per call so samples and estimates from an earlier upload on this instance do
         ' not carry over.
-        ProgressTicksArrayList = New ArrayList
-        ProgressBytesArrayList = New ArrayList
+        ProgressTicksArrayList = ArrayList.Synchronized(New ArrayList)
+        ProgressBytesArrayList = ArrayList.Synchronized(New ArrayList)
+        LastProgressChanged = DateTime.Now
         InternalCurrentKBpsSpeed = 0
         InternalSecondsElapsed = 0
         InternalSecondsRemaining = 0
@@ -145,8 +146,9 @@ Public Class UploadEstimate
 
         'variables used in estimates
         TransferStartTime = CDate(Now)
-        ProgressTicksArrayList = New ArrayList
-        ProgressBytesArrayList = New ArrayList
+        ProgressTicksArrayList = ArrayList.Synchronized(New ArrayList)
+        ProgressBytesArrayList = ArrayList.Synchronized(New ArrayList)
+        LastProgressChanged = DateTime.Now
         InternalCurrentKBpsSpeed = 0
         InternalSecondsElapsed = 0
         InternalSecondsRemaining = 0
@@ -180,8 +182,9 @@ Public Class UploadEstimate
 
         'variables used in estimates
         TransferStartTime = CDate(Now)
-        ProgressTicksArrayList = New ArrayList
-        ProgressBytesArrayList = New ArrayList
+        ProgressTicksArrayList = ArrayList.Synchronized(New ArrayList)
+        ProgressBytesArrayList = ArrayList.Synchronized(New ArrayList)
+        LastProgressChanged = DateTime.Now
         InternalCurrentKBpsSpeed = 0
         InternalSecondsElapsed = 0
         InternalSecondsRemaining = 0
@@ -215,8 +218,9 @@ Public Class UploadEstimate
 
         'variables used in estimates
         TransferStartTime = CDate(Now)
-        ProgressTicksArrayList = New ArrayList
-        ProgressBytesArrayList = New ArrayList
+        ProgressTicksArrayList = ArrayList.Synchronized(New ArrayList)
+        ProgressBytesArrayList = ArrayList.Synchronized(New ArrayList)
+        LastProgressChanged = DateTime.Now
         InternalCurrentKBpsSpeed = 0
         InternalSecondsElapsed = 0
         InternalSecondsRemaining = 0

@@ -27,7 +27,9 @@ Public Class EncryptDecryptTests
     Public Sub EncryptsAndDecryptsAString()
         Dim Encrypted As String = Crypter.EncryptTripleDESFromString("Grüße, 世界", SecretKey, InitializationVector)
         Assert.NotEqual("", Encrypted)
+        Assert.DoesNotContain("Grüße", Crypter.LogData)
         Assert.Equal("Grüße, 世界", Crypter.DecryptTripleDESFromString(Encrypted, SecretKey, InitializationVector))
+        Assert.DoesNotContain("Grüße", Crypter.LogData)
     End Sub
 
     <Fact>
@@ -36,6 +38,11 @@ Public Class EncryptDecryptTests
         File.WriteAllText(Path.Combine(Folder, "exists.txt"), "")
         Assert.False(Crypter.EncryptTripleDESFromFile(Path.Combine(Folder, "clear.txt"), Path.Combine(Folder, "exists.txt"), SecretKey, InitializationVector))
         Assert.Equal(1007, Crypter.ErrorNumber)
+        Assert.False(Crypter.EncryptTripleDESFromFile(Path.Combine(Folder, "clear.txt"), Path.Combine(Folder, "badkey.bin"), "not base64!", InitializationVector))
+        Assert.Equal(1009, Crypter.ErrorNumber)
+        ' Five bytes are no whole TripleDES block, so decrypting them fails at the end.
+        Assert.False(Crypter.DecryptTripleDESFromFile(Path.Combine(Folder, "clear.txt"), Path.Combine(Folder, "garbled.txt"), SecretKey, InitializationVector))
+        Assert.Equal(1009, Crypter.ErrorNumber)
 
         Assert.Equal("", Crypter.EncryptTripleDESFromString("clear", "not base64!", InitializationVector))
         Assert.Equal(1151, Crypter.ErrorNumber)

@@ -74,5 +74,12 @@ Public Class ListBucketTests
 
         Assert.False(Lister.ListBucket(False, Moto.Endpoint, "", "", "", MotoFixture.KeyId, "secret"))
         Assert.Equal(1171, Lister.ErrorNumber)
+
+        ' A page whose Contents holds only a Key, served as the object "page/" of List_Errors.
+        Moto.Send("PUT", "List_Errors", "")
+        Moto.Send("PUT", "List_Errors", "page/", "<ListBucketResult xmlns=""http://s3.amazonaws.com/doc/2006-03-01/""><IsTruncated>false</IsTruncated><Contents><Key>a</Key></Contents></ListBucketResult>")
+        Assert.False(Lister.ListBucket(False, Moto.Endpoint, "List_Errors/page", "", "", MotoFixture.KeyId, "secret"))
+        Assert.Equal(1171, Lister.ErrorNumber)
+        Assert.Equal(0, Lister.State)
     End Sub
 End Class

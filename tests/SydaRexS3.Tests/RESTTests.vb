@@ -38,6 +38,7 @@ Public Class RESTTests
         Assert.Equal("AWS id:707aEXTKVdLNg2ziwhrNjaZcy/M=", Sign("Test_Bucket", "a.txt", "", "PUT", "X-Amz-Meta-Zeta", "z", "X-Amz-Acl", "public-read"))
         Assert.Equal("AWS id:YRlcKJYEx4e1Q+vEe/ARA1KPB8E=", Sign("Test_Bucket", "a.txt", "", "PUT", "Content-Type", "text/plain", "Content-MD5", "1B2M2Y8AsgTpgAmY7PhCfg=="))
         Assert.Equal("AWS id:1k7tbOvDoXhVbAPrJt52eSsxgKM=", Sign("Test_Bucket", "a.txt", "?uploads", "POST"))
+        Assert.Equal("AWS id:1k7tbOvDoXhVbAPrJt52eSsxgKM=", Sign("Test_Bucket", "a.txt", "?prefix=a&uploads", "POST"))
         Assert.Equal("AWS id:Vo9+mbJd3lAD9GYClEE9m7s6tt0=", Sign("mybucket", "", "?delimiter=%2F&prefix=a&marker=b&max-keys=1000", "GET"))
     End Sub
 
