@@ -228,7 +228,7 @@ Public Class EncryptDecrypt
       TripleDESProvider.Key = Convert.FromBase64String(SecretKey)
       TripleDESProvider.IV = Convert.FromBase64String(InitializationVector)
     Catch ex As Exception
-      InternalLogData &= Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Error reading the key   Message=" & ex.Message & vbCrLf
+      InternalLogData &= Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Error reading the key or initialization vector   Message=" & ex.Message & vbCrLf
       InternalErrorNumber = 1009
       InternalErrorDescription = SharedModule.GetErrorDescriptionFromErrorNumber(InternalErrorNumber, "Message=" & ex.Message)
       Response = False
