@@ -43,6 +43,10 @@ Public Class EncryptDecryptTests
         ' Five bytes are no whole TripleDES block, so decrypting them fails at the end.
         Assert.False(Crypter.DecryptTripleDESFromFile(Path.Combine(Folder, "clear.txt"), Path.Combine(Folder, "garbled.txt"), SecretKey, InitializationVector))
         Assert.Equal(1009, Crypter.ErrorNumber)
+        ' So does decrypting with another key, whose last block fails its padding check.
+        Assert.True(Crypter.EncryptTripleDESFromFile(Path.Combine(Folder, "clear.txt"), Path.Combine(Folder, "secret.txt"), "AQIDBAUGBwgJCgsMDQ4PEBESExQVFhcY", "AAAAAAAAAAA="))
+        Assert.False(Crypter.DecryptTripleDESFromFile(Path.Combine(Folder, "secret.txt"), Path.Combine(Folder, "wrongkey.txt"), "AgMEBQYHCAkKCwwNDg8QERITFBUWFxgZ", "AAAAAAAAAAA="))
+        Assert.Equal(1009, Crypter.ErrorNumber)
 
         Assert.Equal("", Crypter.EncryptTripleDESFromString("clear", "not base64!", InitializationVector))
         Assert.Equal(1151, Crypter.ErrorNumber)
