@@ -102,7 +102,7 @@ Public Class UploadEstimate
                                         ByVal LocalFileName As String) As Boolean
 
         'variables used in estimates
-        TransferStartTime = CDate(Now)
+        TransferStartTime = Now
         ' Reset per call so samples and estimates from an earlier upload on this instance do
         ' not carry over.
         ProgressTicksArrayList = ArrayList.Synchronized(New ArrayList)
@@ -145,7 +145,7 @@ Public Class UploadEstimate
                                         ByVal ByteRangeEnd As Long) As Boolean
 
         'variables used in estimates
-        TransferStartTime = CDate(Now)
+        TransferStartTime = Now
         ProgressTicksArrayList = ArrayList.Synchronized(New ArrayList)
         ProgressBytesArrayList = ArrayList.Synchronized(New ArrayList)
         LastProgressChanged = DateTime.Now
@@ -181,7 +181,7 @@ Public Class UploadEstimate
                                         ByRef SourceStream As Stream) As Boolean
 
         'variables used in estimates
-        TransferStartTime = CDate(Now)
+        TransferStartTime = Now
         ProgressTicksArrayList = ArrayList.Synchronized(New ArrayList)
         ProgressBytesArrayList = ArrayList.Synchronized(New ArrayList)
         LastProgressChanged = DateTime.Now
@@ -217,7 +217,7 @@ Public Class UploadEstimate
                                         ByVal ByteRangeEnd As Long) As Boolean
 
         'variables used in estimates
-        TransferStartTime = CDate(Now)
+        TransferStartTime = Now
         ProgressTicksArrayList = ArrayList.Synchronized(New ArrayList)
         ProgressBytesArrayList = ArrayList.Synchronized(New ArrayList)
         LastProgressChanged = DateTime.Now
@@ -253,12 +253,11 @@ Public Class UploadEstimate
     'update the progress (called back in case of upload)
     Private Sub TimerUpdateStatus_Tick(sender As Object, e As System.Timers.ElapsedEventArgs)
 
-        Dim kilobytesTransfered As Long
-        Dim kilobytesRemaining As Long
+        Dim sampleBytes As Long
+        Dim remainingBytes As Long
         Dim oldTicks As Long, oldBytes As Long
         Dim newTicks As Long, newBytes As Long
         Dim sampleTimeSpan As TimeSpan
-        Dim elapsed As Long
         Dim i As Integer
 
         ' A rate needs at least two samples. The first comes from the switch to Running, so
@@ -276,7 +275,7 @@ Public Class UploadEstimate
                 oldBytes = CType(ProgressBytesArrayList(i), Long)
 
                 'get the seconds difference between old and now
-                sampleTimeSpan = New TimeSpan(CType(DateTime.Now.Ticks - CType(ProgressTicksArrayList(i), Long), Int64))
+                sampleTimeSpan = New TimeSpan(DateTime.Now.Ticks - CType(ProgressTicksArrayList(i), Long))
 
                 'first sample within 60 seconds, remove the items before it
                 If sampleTimeSpan.TotalSeconds < 60 Then
@@ -300,16 +299,16 @@ Public Class UploadEstimate
             newBytes = CType(ProgressBytesArrayList(ProgressBytesArrayList.Count - 1), Long)
 
             'get seconds diff
-            sampleTimeSpan = New TimeSpan(CType(newTicks - oldTicks, Int64))
+            sampleTimeSpan = New TimeSpan(newTicks - oldTicks)
 
-            'get kb diff
-            kilobytesTransfered = newBytes - oldBytes
+            'get bytes diff
+            sampleBytes = newBytes - oldBytes
 
             'calculate K/sec, save it
-            InternalCurrentKBpsSpeed = CType(kilobytesTransfered / 1024 / sampleTimeSpan.TotalSeconds, Single)
+            InternalCurrentKBpsSpeed = CType(sampleBytes / 1024 / sampleTimeSpan.TotalSeconds, Single)
 
-            'get kilobytes remaining
-            kilobytesRemaining = BytesTotal - BytesTransfered
+            'get bytes remaining
+            remainingBytes = BytesTotal - BytesTransfered
 
             'save seconds remaining
             If InternalCurrentKBpsSpeed = 0 Then
@@ -319,14 +318,13 @@ Public Class UploadEstimate
             Else
                 ' The byte count is turned into KB. Example: 1,024,000 bytes left at 50 KB/s
                 ' gives 1000 / 50 = 20 seconds.
-                InternalSecondsRemaining = CType(kilobytesRemaining / 1024 / InternalCurrentKBpsSpeed, Long)
+                InternalSecondsRemaining = CType(remainingBytes / 1024 / InternalCurrentKBpsSpeed, Long)
             End If
 
             'calculate the elapsed time, save it
-            elapsed = DateDiff(DateInterval.Second, TransferStartTime, Now)
             ' Whole seconds since UploadFile began, counted from the start of the call, not
             ' the first sample.
-            InternalSecondsElapsed = elapsed
+            InternalSecondsElapsed = DateDiff(DateInterval.Second, TransferStartTime, Now)
 
         End If
 
@@ -337,7 +335,7 @@ Public Class UploadEstimate
             If State = States.Running Then
 
                 'need an update?
-                If DateTime.Now > LastProgressUpdate.AddMilliseconds(CType(InternalProgressUpdateMilliseconds, Double)) Then
+                If DateTime.Now > LastProgressUpdate.AddMilliseconds(InternalProgressUpdateMilliseconds) Then
 
                     'yes, raise it
                     RaiseEvent ProgressUpdateEvent()
@@ -354,7 +352,7 @@ Public Class UploadEstimate
         If InternalAbortIfNoProgressChangedSeconds > 0 Then
             ' Abort is requested from the timer thread while the base upload is still running
             ' on the calling thread.
-            If DateTime.Now > LastProgressChanged.AddSeconds(CType(InternalAbortIfNoProgressChangedSeconds, Double)) Then
+            If DateTime.Now > LastProgressChanged.AddSeconds(InternalAbortIfNoProgressChangedSeconds) Then
 
                 'no progress in x # of seconds, abort the upload
                 Abort()
