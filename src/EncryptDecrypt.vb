@@ -11,7 +11,7 @@ Imports Microsoft.VisualBasic.DateAndTime
 Imports System.Web
 
 Imports SydaRex
-Imports SydaRex.SharedModule
+Imports SydaRex.S3.SharedModule
 
 Public Class EncryptDecrypt
 
@@ -121,13 +121,13 @@ Public Class EncryptDecrypt
     InternalLogData &= Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Version=" & Version & vbCrLf
 
     'Call the shared function
-    Dim ekrResponse As Boolean = EncryptDecryptTripleDESFromFile(SourceFileName, DestinationFileName, SecretKey, InitializationVector, True)
+    Dim Response As Boolean = EncryptDecryptTripleDESFromFile(SourceFileName, DestinationFileName, SecretKey, InitializationVector, True)
 
     'Update the state
-    InternalLogData &= Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   " & MethodBase.GetCurrentMethod.Name & " complete   Response=" & ekrResponse & vbCrLf
+    InternalLogData &= Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   " & MethodBase.GetCurrentMethod.Name & " complete   Response=" & Response & vbCrLf
 
     'Return the response
-    Return ekrResponse
+    Return Response
     '---------------------------------------------------------------------------
 
   End Function
@@ -157,13 +157,13 @@ Public Class EncryptDecrypt
     InternalLogData &= Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Version=" & Version & vbCrLf
 
     'Call the shared function
-    Dim ekrResponse As Boolean = EncryptDecryptTripleDESFromFile(SourceFileName, DestinationFileName, SecretKey, InitializationVector, False)
+    Dim Response As Boolean = EncryptDecryptTripleDESFromFile(SourceFileName, DestinationFileName, SecretKey, InitializationVector, False)
 
     'Update the state
-    InternalLogData &= Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   " & MethodBase.GetCurrentMethod.Name & " complete   Response=" & ekrResponse & vbCrLf
+    InternalLogData &= Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   " & MethodBase.GetCurrentMethod.Name & " complete   Response=" & Response & vbCrLf
 
     'Return the response
-    Return ekrResponse
+    Return Response
     '---------------------------------------------------------------------------
 
   End Function
@@ -389,7 +389,6 @@ CloseFiles:
 
       Dim MemoryStream As New MemoryStream
       Dim Encryptor As ICryptoTransform = EncryptionKey.CreateEncryptor
-      Dim Buffer(2048) As Byte
 
       Dim CryptoStreamEncrypt As New CryptoStream(MemoryStream, Encryptor, CryptoStreamMode.Write)
       CryptoStreamEncrypt.Write(Bytes, 0, Bytes.Length)
