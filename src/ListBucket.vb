@@ -262,7 +262,6 @@ Public Class ListBucket
         Dim RequestURL As String
         Dim FullRequestURL As String
         Dim RequestDate As String
-        Dim Authorization As String
         Dim RequestMethod As String
         Dim NodeCommonPrefixesList As XmlNodeList
 
@@ -315,8 +314,6 @@ Public Class ListBucket
 
         MyHelper = New Helper
         IsTruncated = False
-
-        Authorization = ""
 
 
         ' The first page uses an empty marker. Each value is escaped, so a "/" delimiter is sent
