@@ -105,10 +105,10 @@ Public Class REST
     End Property
 
     Public Function BuildS3RequestURL(ByVal UseSSL As Boolean, ByVal RequestEndpoint As String, ByVal BucketName As String, ByVal KeyName As String, ByVal QueryString As String) As String
-        ' BuildAmazomURL trims the name too, so the signature sees the bucket the URL holds.
+        ' BuildAmazonURL trims the name too, so the signature sees the bucket the URL holds.
         InternalBucketName = Trim(BucketName)
 
-        Return BuildAmazomURL(BucketName, KeyName, UseSSL, RequestEndpoint, QueryString)
+        Return BuildAmazonURL(BucketName, KeyName, UseSSL, RequestEndpoint, QueryString)
     End Function
 
     ''' <summary>

@@ -3,7 +3,7 @@ Imports System.Web
 
 Friend Module SharedModule
 
-    Public Function BuildAmazomURL(BucketName As String, AmazonFileName As String, UseSSL As Boolean, DomainName As String, QueryString As String) As String
+    Public Function BuildAmazonURL(BucketName As String, AmazonFileName As String, UseSSL As Boolean, DomainName As String, QueryString As String) As String
 
         'build a URL to an Amazon file
         Dim URL As String
@@ -99,7 +99,7 @@ Friend Module SharedModule
             CanonicalizedString = CanonicalizedString & LCase(AmzHeader.Key) & ":" & AmzHeader.Value & vbLf
         Next AmzHeader
 
-        'BuildAmazomURL builds the URL, so the virtual-hosted bucket name is included in the URL
+        'BuildAmazonURL builds the URL, so the virtual-hosted bucket name is included in the URL
         'CanonicalizedString must contain the virtual-hosted bucket name
         'this doesn't appear in the URL if it's constructed by user code
         'so add it here if necessary
