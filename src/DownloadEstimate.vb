@@ -94,28 +94,28 @@ Public Class DownloadEstimate
 
     Private Sub TimerUpdateStatus_Tick()
 
-        Dim OldBytes As Int64
-        Dim OldTicks As Int64
+        Dim xBytes As Int64
+        Dim xTicks As Int64
 
         ' A speed needs two samples. Until then the estimates keep their reset values of zero.
         If ProgressTicksArrayList.Count > 1 Then
 
             'produce a better speed estimate by only looking at recent progress
 
-            For SampleIndex As Integer = 0 To ProgressTicksArrayList.Count - 1
+            For xIndex As Integer = 0 To ProgressTicksArrayList.Count - 1
 
 
                 '  stop if we find one from the last minute
 
-                OldTicks = CType(ProgressTicksArrayList.Item(SampleIndex), Int64)
-                OldBytes = CType(ProgressBytesArrayList.Item(SampleIndex), Int64)
+                xTicks = CType(ProgressTicksArrayList.Item(xIndex), Int64)
+                xBytes = CType(ProgressBytesArrayList.Item(xIndex), Int64)
 
-                Dim SampleAge As New TimeSpan(DateTime.Now.Ticks - (ProgressTicksArrayList.Item(SampleIndex)))
-                If SampleAge.TotalSeconds < 60 Then
+                Dim xTransferTime As New TimeSpan(DateTime.Now.Ticks - (ProgressTicksArrayList.Item(xIndex)))
+                If xTransferTime.TotalSeconds < 60 Then
 
 
                     '  remove the ones before this so they dont skew the average speed
-                    For RemoveIndex As Integer = 0 To SampleIndex - 1
+                    For RemoveIndex As Integer = 0 To xIndex - 1
                         ' Always removes index 0, because the lists shift down after each removal.
                         ' Both lists must stay the same length and order.
                         ProgressTicksArrayList.RemoveAt(0)
@@ -128,8 +128,8 @@ Public Class DownloadEstimate
             Dim CurrentTicks As Int64 = DateTime.Now.Ticks
             Dim CurrentBytes As Int64 = CType(ProgressBytesArrayList.Item(ProgressBytesArrayList.Count - 1), Int64)
 
-            Dim DiffTime As New TimeSpan(CurrentTicks - OldTicks)
-            Dim DiffBytes As Int64 = CurrentBytes - OldBytes
+            Dim DiffTime As New TimeSpan(CurrentTicks - xTicks)
+            Dim DiffBytes As Int64 = CurrentBytes - xBytes
 
             ' Speed is the bytes gained since the oldest sample under a minute old, divided by the
             ' seconds since that sample. For example, 3,072,000 bytes over 30 s gives 100 KB/s. If

@@ -121,13 +121,13 @@ Public Class EncryptDecrypt
     InternalLogData &= Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Version=" & Version & vbCrLf
 
     'Call the shared function
-    Dim Response As Boolean = EncryptDecryptTripleDESFromFile(SourceFileName, DestinationFileName, SecretKey, InitializationVector, True)
+    Dim ekrResponse As Boolean = EncryptDecryptTripleDESFromFile(SourceFileName, DestinationFileName, SecretKey, InitializationVector, True)
 
     'Update the state
-    InternalLogData &= Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   " & MethodBase.GetCurrentMethod.Name & " complete   Response=" & Response & vbCrLf
+    InternalLogData &= Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   " & MethodBase.GetCurrentMethod.Name & " complete   Response=" & ekrResponse & vbCrLf
 
     'Return the response
-    Return Response
+    Return ekrResponse
     '---------------------------------------------------------------------------
 
   End Function
@@ -157,13 +157,13 @@ Public Class EncryptDecrypt
     InternalLogData &= Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   Version=" & Version & vbCrLf
 
     'Call the shared function
-    Dim Response As Boolean = EncryptDecryptTripleDESFromFile(SourceFileName, DestinationFileName, SecretKey, InitializationVector, False)
+    Dim ekrResponse As Boolean = EncryptDecryptTripleDESFromFile(SourceFileName, DestinationFileName, SecretKey, InitializationVector, False)
 
     'Update the state
-    InternalLogData &= Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   " & MethodBase.GetCurrentMethod.Name & " complete   Response=" & Response & vbCrLf
+    InternalLogData &= Format(Now, "yyyy-MM-dd HH:mm:ss:ff") & "   " & MethodBase.GetCurrentMethod.Name & " complete   Response=" & ekrResponse & vbCrLf
 
     'Return the response
-    Return Response
+    Return ekrResponse
     '---------------------------------------------------------------------------
 
   End Function
