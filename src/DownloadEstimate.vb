@@ -110,7 +110,7 @@ Public Class DownloadEstimate
                 xTicks = CType(ProgressTicksArrayList.Item(xIndex), Int64)
                 xBytes = CType(ProgressBytesArrayList.Item(xIndex), Int64)
 
-                Dim xTransferTime As New TimeSpan(DateTime.Now.Ticks - (ProgressTicksArrayList.Item(xIndex)))
+                Dim xTransferTime As New TimeSpan(DateTime.Now.Ticks - xTicks)
                 If xTransferTime.TotalSeconds < 60 Then
 
 

@@ -275,7 +275,7 @@ Public Class UploadEstimate
                 oldBytes = CType(ProgressBytesArrayList(i), Long)
 
                 'get the seconds difference between old and now
-                sampleTimeSpan = New TimeSpan(DateTime.Now.Ticks - CType(ProgressTicksArrayList(i), Long))
+                sampleTimeSpan = New TimeSpan(DateTime.Now.Ticks - oldTicks)
 
                 'first sample within 60 seconds, remove the items before it
                 If sampleTimeSpan.TotalSeconds < 60 Then
